@@ -340,7 +340,7 @@ Public Module Skin
     End Function
 
     ''' <summary>
-    ''' Builds the langCreate.xml document with an entry for name holding data. An existing entry of
+    ''' Writes the langCreate.xml document with an entry for name holding data. An existing entry of
     ''' that name is replaced, so each name appears once. A new name is appended under the root.
     ''' </summary>
     Public Sub CreateLangPres(name As String, data As String)
@@ -368,6 +368,7 @@ Public Module Skin
             xml.LoadXml("<BelbeNo english=""English"" name=""English"" icon=""english.gif""></BelbeNo>")
             xml.FirstChild.AppendChild(newRoot)
         End If
+        xml.Save(langFile)
     End Sub
 
 
