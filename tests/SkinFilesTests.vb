@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Reflection.Metadata
-Imports System.Reflection.PortableExecutable
-Imports Xunit
-
 ''' <summary>
 ''' Checks the shipped skin and language file against the controls that Skin binds. Skin itself
 ''' cannot be loaded here, so its fields are read from the built program's metadata.
