@@ -3,7 +3,7 @@ Imports System.Windows
 Public Module Skin
     Dim xml As Xml.XmlDocument
     ''' <summary>
-    ''' Loads the language file used by getLanguageText. Any load error, or a first node not named
+    ''' Loads the language file used by getLanguageText. Any load error, or a root element not named
     ''' BelbeNo, leaves xml as Nothing, and every lookup then falls back to the caller's
     ''' alternative text.
     ''' </summary>
@@ -14,7 +14,7 @@ Public Module Skin
             ' it loads.
             xml.XmlResolver = Nothing
             xml.Load(filename)
-            If xml.FirstChild.Name <> "BelbeNo" Then
+            If xml.DocumentElement.Name <> "BelbeNo" Then
                 xml = Nothing
             End If
         Catch
@@ -359,9 +359,9 @@ Public Module Skin
             xml.Load(langFile)
             Dim relev As Xml.XmlNodeList = xml.GetElementsByTagName(name)
             If relev.Count = 0 Then
-                xml.FirstChild.AppendChild(newRoot)
+                xml.DocumentElement.AppendChild(newRoot)
             Else
-                xml.FirstChild.ReplaceChild(newRoot, relev(0))
+                xml.DocumentElement.ReplaceChild(newRoot, relev(0))
             End If
         Else
             ' A new file starts with the BelbeNo root that loadLanguageXml requires.
