@@ -331,8 +331,7 @@ Public Module Skin
                 ' A missing element makes xmlElem Nothing. GetAttribute then throws, and the empty
                 ' Catch falls through to return the alternative.
                 Dim xmlElem As Xml.XmlElement = xml.GetElementsByTagName(name)(0)
-                Dim rtn As String = xmlElem.GetAttribute("string")
-                Return rtn
+                Return xmlElem.GetAttribute("string")
             Catch ex As Exception
             End Try
         End If
