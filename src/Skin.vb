@@ -351,21 +351,21 @@ Public Module Skin
         xml.XmlResolver = Nothing
         ' The element is created before Load. It still belongs to this same document object, so
         ' AppendChild and ReplaceChild accept it after the file's content is loaded.
-        Dim newRoot As Xml.XmlElement = xml.CreateElement(name)
-        newRoot.SetAttribute("string", data)
+        Dim newEntry As Xml.XmlElement = xml.CreateElement(name)
+        newEntry.SetAttribute("string", data)
 
         If IO.File.Exists(langFile) Then
             xml.Load(langFile)
             Dim relev As Xml.XmlNodeList = xml.GetElementsByTagName(name)
             If relev.Count = 0 Then
-                xml.DocumentElement.AppendChild(newRoot)
+                xml.DocumentElement.AppendChild(newEntry)
             Else
-                xml.DocumentElement.ReplaceChild(newRoot, relev(0))
+                xml.DocumentElement.ReplaceChild(newEntry, relev(0))
             End If
         Else
             ' A new file starts with the BelbeNo root that loadLanguageXml requires.
             xml.LoadXml("<BelbeNo english=""English"" name=""English"" icon=""english.gif""></BelbeNo>")
-            xml.FirstChild.AppendChild(newRoot)
+            xml.FirstChild.AppendChild(newEntry)
         End If
         xml.Save(langFile)
     End Sub
